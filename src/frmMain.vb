@@ -210,7 +210,7 @@ Public Class frmMain
                                 Dim _attachFilename = _attach.Substring(0, _pos)
                                 Dim _attachDisplayname = _attach.Substring(_pos + 1)
                                 Try
-                                    Me.Attachments.Add(_attachDisplayname, _attachFilename)
+                                    Me.Attachments.Add(_attachFilename, _attachDisplayname)
                                 Catch ex As Exception
                                     ErrorMsg &= ex.Message & " " & ex.StackTrace
                                 End Try
