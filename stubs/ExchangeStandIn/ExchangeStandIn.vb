@@ -11,7 +11,7 @@ Module ExchangeStandIn
         Directory.CreateDirectory(drafts)
         Dim authorization As String = "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(args(0) & ":" & args(1)))
         Dim listener As New HttpListener()
-        listener.Prefixes.Add("https://+:443/")
+        listener.Prefixes.Add("https://localhost:443/")
         listener.Start()
         Console.WriteLine("Mailbox " & args(0) & " served at https://localhost/")
         Do
