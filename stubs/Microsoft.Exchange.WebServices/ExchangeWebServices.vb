@@ -60,6 +60,7 @@ Namespace Microsoft.Exchange.WebServices.Data
                             location = New Uri(redirection)
                         End Using
                     Next
+                    Throw New ServiceRequestException("Too many redirections.")
                 Catch ex As Exception
                     errors &= location.ToString() & ": " & ex.Message & " "
                 End Try
