@@ -75,8 +75,8 @@ Public Class frmMain
             Dim AttachmentEmail As New EmailMessage(service)
             AttachmentEmail.Subject = Me.Subject
             AttachmentEmail.Body = Me.Body
-            AttachmentEmail.ToRecipients.Add(Me.ToEmail)
-            AttachmentEmail.CcRecipients.Add(Me.MailCC)
+            If Not String.IsNullOrEmpty(Me.ToEmail) Then AttachmentEmail.ToRecipients.Add(Me.ToEmail)
+            If Not String.IsNullOrEmpty(Me.MailCC) Then AttachmentEmail.CcRecipients.Add(Me.MailCC)
 
             ' Each Key is the source file and each Value is the name of the copy placed in the
             ' start-up folder. The attached file carries that copy's name.
@@ -254,7 +254,7 @@ Public Class frmMain
             ' This replaces the Url set from ServerURL. The callback decides which redirections
             ' are followed.
             service.AutodiscoverUrl(user.Account, New AutodiscoverRedirectionUrlValidationCallback(AddressOf CallbackMethods.RedirectionUrlValidationCallback))
-            ErrorMsg &= "Server über Autodiscover: " & service.Url.ToString
+            RichTextBox1.Invoke(New MethodInvoker(Sub() RichTextBox1.Text &= vbCrLf & "Server über Autodiscover: " & service.Url.ToString))
             _status = True
         Catch ex As Exception
             ErrorMsg &= ex.Message & " " & ex.StackTrace

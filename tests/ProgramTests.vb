@@ -113,12 +113,14 @@ Public Class ProgramTests
         Assert.Equal({"0", ""}, Run(Request()))
         Assert.Equal("<Message><To>bob@example.org</To><Cc>carl@example.org</Cc><Subject>Angebot</Subject><Body>Guten Tag</Body></Message>",
                      Assert.Single(Saved()).ToString(SaveOptions.DisableFormatting))
+        ' Empty recipients are left out: Exchange refuses an address that is empty.
+        Assert.Equal({"0", ""}, Run(Request("ToEmail=", "MailCC=")))
+        Assert.Equal("<Message><Subject>Angebot</Subject><Body>Guten Tag</Body></Message>", Assert.Single(Saved()).ToString(SaveOptions.DisableFormatting))
     End Sub
 
     <Fact>
     Public Sub DraftIsSavedThroughAutodiscoveredServer()
-        Dim response As String() = Run(Request("Autodiscover=true", "ServerURL=https://localhost/unknown"))
-        Assert.Equal({"99", "Server über Autodiscover: https://localhost/EWS/Exchange.asmx"}, response)
+        Assert.Equal({"0", ""}, Run(Request("Autodiscover=true", "ServerURL=https://localhost/unknown")))
         Assert.Equal("Angebot", Assert.Single(Saved()).Element("Subject").Value)
     End Sub
 

@@ -2,7 +2,8 @@
 ' HTTPS on port 443 of this machine in the plain XML format of the Microsoft.Exchange.WebServices
 ' stand-in beside it: Autodiscover answers with one redirection, then with the EWS address, and each
 ' message sent there is stored as Drafts/<id>.xml in the mailbox's folder (To, Cc, Subject, Body,
-' and each Attachment with its Name and its content in base64).
+' and each Attachment with its Name and its content in base64). As Exchange does, it refuses a
+' message with a recipient that has no address (400) and stores nothing.
 ' Start: mono ExchangeStandIn.exe <account> <password> <mailbox folder>, after make-cert.sh.
 Module ExchangeStandIn
 
@@ -30,10 +31,15 @@ Module ExchangeStandIn
                             Dim answer As New XElement("Autodiscover", New XElement("EwsUrl", site & "/EWS/Exchange.asmx"))
                             answer.Save(response.OutputStream)
                         Case "/ews/exchange.asmx"
-                            Dim id As String = Guid.NewGuid().ToString()
-                            XElement.Load(context.Request.InputStream).Save(Path.Combine(drafts, id & ".xml"))
-                            Dim answer As New XElement("Saved", id)
-                            answer.Save(response.OutputStream)
+                            Dim message As XElement = XElement.Load(context.Request.InputStream)
+                            If message.Elements().Any(Function(part) (part.Name = "To" OrElse part.Name = "Cc") AndAlso part.Value = "") Then
+                                response.StatusCode = 400
+                            Else
+                                Dim id As String = Guid.NewGuid().ToString()
+                                message.Save(Path.Combine(drafts, id & ".xml"))
+                                Dim answer As New XElement("Saved", id)
+                                answer.Save(response.OutputStream)
+                            End If
                         Case Else
                             response.StatusCode = 404
                     End Select
